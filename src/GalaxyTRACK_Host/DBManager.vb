@@ -41,6 +41,7 @@ Public Class DBManager
                             .Description = RenleTro.ObjectToString(SqlRdr("Description"), "", True)
                             .Constants = RenleTro.ObjectToString(SqlRdr("Constants"), vbNullString, True)
                             .StationAlias = RenleTro.ObjectToString(SqlRdr("Alias"), vbNullString, True)
+                            .ReaderIPAdrs = RenleTro.ObjectToString(SqlRdr("StationIP"), vbNullString, True)
                         End With
                         funcResult.Add(NewSta)
                     End While

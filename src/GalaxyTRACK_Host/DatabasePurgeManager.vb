@@ -36,6 +36,7 @@ Namespace GalaxyTRACK_Host
 
 		Protected Overrides Sub ThreadMain()
 			ThreadManagerExtensions.MarkThreadStart(Me)
+			InitManager()
 			' WaitAny returns the lowest signalled index, so shutdown at index 0 wins over a
 			' pending config change or purge.
 			Dim arrWaitHandles() As WaitHandle = {ManagerShutdownRequest, _configChangedEvent, _purge}
@@ -56,6 +57,7 @@ Namespace GalaxyTRACK_Host
 
 			Loop
 
+			ShutdownManager()
 			ThreadManagerExtensions.MarkThreadStop(Me)
 		End Sub
 
@@ -69,7 +71,7 @@ Namespace GalaxyTRACK_Host
 			'----------------------------
 			' Set up purge operation timer
 			'----------------------------
-			_watchdogEvt = New ManualResetEvent(False)
+			_watchdogEvt = New ManualResetEvent(True)
 
 			' First purge comes one minute after start. AutoReset is off, so the timer fires once
 			' until PurgeDatabase sets a new interval and re-enables it.
@@ -98,12 +100,12 @@ Namespace GalaxyTRACK_Host
 
 			_configChanges.Clear()
 
-			If GalAppSettings.GetAppSettings.DbPurgeThresholdDays > 10 Then
-				_configChanges.Add(EVENT_LOG_DELETE_SQL_CMD, GalAppSettings.GetAppSettings.DbPurgeThresholdDays)
+			If My.Settings.EventLogPurgeDays > 10 Then
+				_configChanges.Add(EVENT_LOG_DELETE_SQL_CMD, My.Settings.EventLogPurgeDays)
 			End If
 
-			If GalAppSettings.GetAppSettings.DbPurgeTableBatchSize > 100 Then
-				_configChanges.Add(OBS_LOG_DELETE_SQL_CMD, GalAppSettings.GetAppSettings.DbPurgeTableBatchSize)
+			If My.Settings.TagObservationLogPurgeDays > 100 Then
+				_configChanges.Add(OBS_LOG_DELETE_SQL_CMD, My.Settings.TagObservationLogPurgeDays)
 			End If
 
 		End Sub
@@ -114,7 +116,7 @@ Namespace GalaxyTRACK_Host
 			_watchdogEvt.Reset()
 			_purging = True
 
-			Using dBConn As SqlClient.SqlConnection = GalDatabaseHelper.GetNewGalSqlConnection(GalAppSettings.GetAppSettings.GalConnectionString)
+			Using dBConn As SqlClient.SqlConnection = GalDatabaseHelper.GetNewGalSqlConnection(My.Settings.GalaxyTrackConnectionString)
 				Dim kvp As KeyValuePair(Of String, Integer)
 				For Each kvp In _configChanges
 

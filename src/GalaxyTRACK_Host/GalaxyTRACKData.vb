@@ -1,8 +1,9 @@
 Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 Imports System.Data.SqlClient
-Imports NorthernApex.GalaxyTRACK.AIM
-Imports NorthernApex.Logger
+Imports RenleTro.GalaxyTRACK.AIM
+Imports RenleTro
+Imports RenleTro.Logger
 
 Namespace GalaxyTRACK_Host
 ''' <summary>
@@ -42,7 +43,7 @@ Public Class GalaxyTRACKData
     Public Function GetPaintRecordbyFromPartColorCode(ByVal FromPart As String, ByVal ColorCode As Integer) As PartDetailRecord Implements IGalaxyTRACKData.GetPaintRecordbyFromPartColorCode
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim record As New PartDetailRecord
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.strpaintselectbyfrompartcolorcode, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@FromPart", FromPart)
@@ -72,7 +73,7 @@ Public Class GalaxyTRACKData
     Public Function GetPaintRecordbyToPartColorCode(ByVal ToPart As String, ByVal ColorCode As Integer) As PartDetailRecord Implements IGalaxyTRACKData.GetPaintRecordbyToPartColorCode
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim record As New PartDetailRecord
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.strPaintSelectByToPartColorCode, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@ToPart", ToPart)
@@ -100,7 +101,7 @@ Public Class GalaxyTRACKData
     Public Function GetPaintRecordbyPaintedPart(ByVal PartNbrPainted As String) As PartDetailRecord Implements IGalaxyTRACKData.GetPaintRecordbyPaintedPart
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim record As New PartDetailRecord
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.strPaintSelectByPaintedPart, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@ToPart", PartNbrPainted)
@@ -130,7 +131,7 @@ Public Class GalaxyTRACKData
     Public Function GetPaintTable() As PartDetailRecord() Implements IGalaxyTRACKData.GetPaintTable
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim lstRecord As New List(Of PartDetailRecord)
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.str_Paint_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
@@ -164,7 +165,7 @@ Public Class GalaxyTRACKData
     Public Function GetColorsRecord(ByVal ColorCode As Integer) As ColorsRecord Implements IGalaxyTRACKData.GetColorsRecord
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim record As New ColorsRecord
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.str_Colors_SELECT_ByColorCode, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@ColorCode", ColorCode)
@@ -188,7 +189,7 @@ Public Class GalaxyTRACKData
     Public Function GetColorsTable() As ColorsRecord() Implements IGalaxyTRACKData.GetColorsTable
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim lstRecord As New List(Of ColorsRecord)
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.str_Colors_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
@@ -211,7 +212,7 @@ Public Class GalaxyTRACKData
     Public Function GetProcessCodesTable() As ProcessCodesRecord() Implements IGalaxyTRACKData.GetProcessCodesTable
         Dim t1 As Stopwatch = Stopwatch.StartNew()
         Dim lstRecord As New List(Of ProcessCodesRecord)
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
             cmd = New SqlCommand(My.Resources.str_ProcessCodes_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
@@ -306,7 +307,7 @@ Public Class GalaxyTRACKData
         Dim ReturnValue As Boolean = False
         Dim ObservationID As String = ""
         Try
-            Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+            Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
                 Dim cmd As SqlCommand
                 cmd = New SqlCommand(My.Resources.str_TagObservation_INSERT, GalaxyTRACKConnection)
                 cmd.Parameters.Add(NewDateTimeOffsetParam("@Timestamp", TagObservationToCreate.Timestamp, True))
@@ -414,7 +415,7 @@ Public Class GalaxyTRACKData
         Dim ReturnValue As Boolean = False
         Dim ObservationID As String = ""
         Try
-            Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+            Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
                 Dim cmd As SqlCommand
 
                 cmd = New SqlCommand(My.Resources.str_HookObservation_INSERT, GalaxyTRACKConnection)
@@ -424,6 +425,7 @@ Public Class GalaxyTRACKData
                 cmd.Parameters.Add(NewSmallIntParam("@ReaderStatus", HookObservationToCreate.HookData.ReaderStatus))
                 cmd.Parameters.Add(NewSmallIntParam("@HookNumber", HookObservationToCreate.HookData.HookNumber))
                 cmd.Parameters.Add(NewSmallIntParam("@HookCode", HookObservationToCreate.HookData.HookCode))
+                cmd.Parameters.Add(NewNVarcharParam("@StationName", HookObservationToCreate.StationName, StationName_LENGTH, True))
                 cmd.Parameters.Add(NewVarcharParam("@ReaderID", HookObservationToCreate.ReaderId))
                 cmd.Parameters.Add(NewVarcharParam("@Antenna", HookObservationToCreate.Antenna))
                 cmd.Parameters.Add(NewLogicalParam("@Exiting", HookObservationToCreate.Exiting, True))
@@ -483,7 +485,7 @@ Public Class GalaxyTRACKData
     ''' </summary>
     Private Function GetStationRecord(ByVal StationIP As String) As StationReply
         Dim reply As StationReply = Nothing
-        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTRACKConnString)
+        Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd = New SqlCommand(My.Resources.str_Station_LogOn, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@StationIP", StationIP)
             GalaxyTRACKConnection.Open()

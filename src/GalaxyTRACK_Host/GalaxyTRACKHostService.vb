@@ -66,7 +66,7 @@ Namespace GalaxyTRACK_Host
 		''' </summary>    
 		Public Function GetAllStations() As List(Of StationInfo) Implements IGalaxyTRACKHostService.GetAllStations
 			If _scanMgr IsNot Nothing Then
-				Return _scanMgr.StationManager.GetSimpleStationList()
+				Return _scanMgr.StationManager.GetStationList()
 			Else
 				Return Nothing
 			End If
@@ -77,7 +77,7 @@ Namespace GalaxyTRACK_Host
 		''' </summary>    
 		Public Function UpdateStationList() As Boolean Implements IGalaxyTRACKHostService.UpdateStationList
 			If _scanMgr IsNot Nothing Then
-                _scanMgr.StationManager.StartStationDetection()
+                _scanMgr.StationManager.UpdateStationList()
                 ' The result comes from resource data, not from the outcome of detection.
                 Return ResourceDataReader.ReadInt32(1112) <> 0
 			Else

@@ -77,7 +77,7 @@ Public Class StationManager
         WaitHandles(2) = ThreadMain_Exit
 
         Do While Not Shutdown
-            If Not (mDataQueue.HasData) Then
+            If mDataQueue.HasData Then
                 OnDataPacketReceived(mDataQueue.Dequeue)
             ElseIf mUpdateStationList.WaitOne(0, False) Then
                 ' Reset happens before the reload, so a request that arrives during
@@ -113,10 +113,10 @@ Public Class StationManager
             mDataQueue = Nothing
             InitSuccess = 1 = 0
         Else
-            AddHandler GalaxyTRACKData.Instance.ClientStatusUpdated, AddressOf SendStationStatusUpdate_Handler
-            AddHandler GalaxyTRACKData.Instance.ClientTagObsReceived, AddressOf SendTagObservation_Handler
-            AddHandler GalaxyTRACKData.Instance.ClientHookObsReceived, AddressOf SendHookObservation_Handler
-            AddHandler GalaxyTRACKData.Instance.ClientConnectionChange, AddressOf SendStationConnectionChange_Handler
+            AddHandler GalaxyTRACKData.ClientStatusUpdate, AddressOf SendStationStatusUpdate_Handler
+            AddHandler GalaxyTRACKData.ClientTagObsReceived, AddressOf SendTagObservation_Handler
+            AddHandler GalaxyTRACKData.ClientHookObsReceived, AddressOf SendHookObservation_Handler
+            AddHandler GalaxyTRACKData.ClientConnectionChanged, AddressOf SendStationConnectionChange_Handler
             InitSuccess = 1 = 1
         End If
 
@@ -127,10 +127,10 @@ Public Class StationManager
         ' Handlers are removed before controllers are closed, so no new observations are routed to
         ' closing controllers.
         mShutdownInProgress = 1 = 1
-        RemoveHandler GalaxyTRACKData.Instance.ClientStatusUpdated, AddressOf SendStationStatusUpdate_Handler
-        RemoveHandler GalaxyTRACKData.Instance.ClientTagObsReceived, AddressOf SendTagObservation_Handler
-        RemoveHandler GalaxyTRACKData.Instance.ClientHookObsReceived, AddressOf SendHookObservation_Handler
-        RemoveHandler GalaxyTRACKData.Instance.ClientConnectionChange, AddressOf SendStationConnectionChange_Handler
+        RemoveHandler GalaxyTRACKData.ClientStatusUpdate, AddressOf SendStationStatusUpdate_Handler
+        RemoveHandler GalaxyTRACKData.ClientTagObsReceived, AddressOf SendTagObservation_Handler
+        RemoveHandler GalaxyTRACKData.ClientHookObsReceived, AddressOf SendHookObservation_Handler
+        RemoveHandler GalaxyTRACKData.ClientConnectionChanged, AddressOf SendStationConnectionChange_Handler
 
         CloseAllStations()
         ' Controllers are closed first. RemoveAllStations only raises StationRemoved and empties
@@ -151,7 +151,7 @@ Public Class StationManager
         Try
             Dim StnCfgList As List(Of StationConfig)
 
-            StnCfgList = mDBMgr.GetStationListFromDB
+            StnCfgList = mDBMgr.GetStationList
             If (StnCfgList.Count > 0) Then
                 mStnInfoList = New List(Of StationInfo)()
                 For Each StnCfg As StationConfig In StnCfgList
@@ -189,7 +189,7 @@ Public Class StationManager
                 Dim StnCfgList As List(Of StationConfig)
                 Dim RemoveList As New List(Of StationInfo)
 
-                StnCfgList = mDBMgr.GetStationListFromDB
+                StnCfgList = mDBMgr.GetStationList
 
                 For Each cStnInfo As StationInfo In mStnInfoList
                     Dim matchFound As Boolean = 1 = 0
@@ -366,6 +366,11 @@ Public Class StationManager
 
                     If StnStatusEvent.IsOnLineChanged Then
                         RaiseEvent StationConnectionStatusChanged(StnInfo)
+                        If StnInfo.StnStatus.IsOnLine Then
+                            RaiseEvent StationConnected(StnInfo)
+                        Else
+                            RaiseEvent StationDisconnected(StnInfo)
+                        End If
                     End If
 
                 End If
@@ -454,6 +459,8 @@ Public Class StationManager
     Public Event StationRemoved As StationUpdateDelegate
     Public Event StationConnectionStatusChanged As StationConnectionStatusChangedDelegate
     Public Event StationStatusChanged As StationStatusChangedDelegate
+    Public Event StationConnected As StationUpdateDelegate
+    Public Event StationDisconnected As StationUpdateDelegate
 #End Region
 
 
