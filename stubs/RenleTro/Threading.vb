@@ -45,13 +45,21 @@ Namespace RenleTro.Threading
             mExitEvent.Reset()
             mThread = New Thread(AddressOf Run) With {.Name = Name, .IsBackground = True}
             mThread.Start()
+            Logger.Log(LogLevel.Information, "[{0}] started", LogName)
         End Sub
 
         Public Sub [Stop]()
             mExitEvent.Set()
             If mThread IsNot Nothing Then mThread.Join()
             mThread = Nothing
+            Logger.Log(LogLevel.Information, "[{0}] stopped", LogName)
         End Sub
+
+        Private ReadOnly Property LogName As String
+            Get
+                Return If(String.IsNullOrEmpty(Name), Me.GetType().Name, Name)
+            End Get
+        End Property
 
         Private Sub Run()
             Try
@@ -62,11 +70,11 @@ Namespace RenleTro.Threading
         End Sub
 
         Protected Sub LogMessage(ByVal Level As LogLevel, ByVal Format As String, ByVal ParamArray Args() As Object)
-            Logger.Log(Level, "[" & Name & "] " & Format, Args)
+            Logger.Log(Level, "[" & LogName & "] " & Format, Args)
         End Sub
 
         Protected Sub LogException(ByVal Level As LogLevel, ByVal ex As Exception)
-            Logger.Log(Level, "[" & Name & "] " & ex.ToString())
+            Logger.Log(Level, "[" & LogName & "] " & ex.ToString())
         End Sub
 
         Protected Sub LogException(ByVal Level As LogLevel, ByVal ex As Exception, ByVal Format As String, ByVal ParamArray Args() As Object)
