@@ -22,3 +22,4 @@ Imports System.Reflection
 
 <Assembly: AssemblyVersion("3.0.1.0")> 
 <Assembly: AssemblyFileVersion("3.0.1.0")> 
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("GalaxyTRACK_Host.Tests")>
