@@ -45,7 +45,7 @@ Namespace GalaxyTRACK_Host
         End Sub
 
         Protected Overrides Sub OnStop()
-            mDataServiceHost.Abort()
+            mDataServiceHost.Close(TimeSpan.FromSeconds(5))
             mHostServiceHost.Abort()
             mSystemManager.StationManager.Stop()
             mPurgeManager.Stop()
