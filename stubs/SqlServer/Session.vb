@@ -276,25 +276,23 @@ Friend Class Session
     Private Shared Sub WriteResultSet(ByVal Rdr As SqliteDataReader, ByVal W As BinaryWriter, ByVal DoneToken As Byte)
         Dim Rows As New List(Of Object())
         Dim Kinds(Rdr.FieldCount - 1) As ColKind
-        Dim Typed As Boolean = False
-        Do
-            Dim HasRow As Boolean = Rdr.Read()
-            If Not Typed AndAlso (HasRow OrElse Rows.Count = 0) Then
-                For I As Integer = 0 To Rdr.FieldCount - 1
-                    Dim Decl As String = "nvarchar"
-                    Try
-                        Decl = Rdr.GetDataTypeName(I)
-                    Catch ex As InvalidOperationException
-                    End Try
-                    Kinds(I) = KindOf(Decl)
-                Next
-                Typed = HasRow
-            End If
-            If Not HasRow Then Exit Do
+        ' Types come from the declared columns, read on the first row (an expression has its type
+        ' only there); an empty result is typed without a row, as text where SQLite can't tell.
+        Dim HasRow As Boolean = Rdr.Read()
+        For I As Integer = 0 To Rdr.FieldCount - 1
+            Dim Decl As String = "nvarchar"
+            Try
+                Decl = Rdr.GetDataTypeName(I)
+            Catch ex As InvalidOperationException
+            End Try
+            Kinds(I) = KindOf(Decl)
+        Next
+        While HasRow
             Dim Values(Rdr.FieldCount - 1) As Object
             Rdr.GetValues(Values)
             Rows.Add(Values)
-        Loop
+            HasRow = Rdr.Read()
+        End While
 
         W.Write(CByte(&H81)) : W.Write(CUShort(Rdr.FieldCount))
         For I As Integer = 0 To Rdr.FieldCount - 1
