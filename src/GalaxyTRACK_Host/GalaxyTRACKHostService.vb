@@ -57,7 +57,9 @@ Namespace GalaxyTRACK_Host
 			Dim callback As IGalaxyTRACKHostServiceCallback = OperationContext.Current.GetCallbackChannel(Of IGalaxyTRACKHostServiceCallback)()
 
 			If callback IsNot Nothing Then
-				_callbacks.Add(callback)
+				SyncLock _callbacks
+					_callbacks.Add(callback)
+				End SyncLock
 			End If
 		End Sub
 
@@ -89,47 +91,49 @@ Namespace GalaxyTRACK_Host
         ''' changed, 4 connection status changed. Any other value notifies nobody.
         ''' </summary>
         Private Sub SubscriberIterator(ByVal component As Integer, ByVal station As StationInfo)
-            For Each [call] As IGalaxyTRACKHostServiceCallback In _callbacks
-                Try
-                    Select Case component
-                        Case 0
-                            [call].StationAdded(station)
-                            Exit Select
-                        Case 1
-                            [call].StationConnected(station)
-                            Exit Select
-                        Case 2
-                            [call].StationDisconnected(station)
-                            Exit Select
-                        Case 3
-                            [call].StationStatusChanged(station)
-                            Exit Select
-                        Case 4
-                            [call].StationConnectionStatusChanged(station)
-                            Exit Select
-                    End Select
-                Catch ex As CommunicationException
-                    Logger.Log(CType(ResourceDataReader.ReadInt32(1120), Logger.LogLevel), StringResources.DecodeString(8876) & ex.Message & ex.StackTrace, New Object(ResourceDataReader.ReadInt32(1124) - 1) {})
-                    ' A failed subscriber is only recorded here, because removing it from
-                    ' _callbacks during the For Each would throw InvalidOperationException.
-                    _failedSubs.Add([call])
-                End Try
-            Next
-
-            ' Dead subscribers are only dropped once failures pass this count. Until then they are
-            ' called and logged again on every event.
-            If _failedSubs.Count > ResourceDataReader.ReadInt32(1128) Then
-                For Each [sub] As IGalaxyTRACKHostServiceCallback In _failedSubs
+            SyncLock _callbacks
+                For Each [call] As IGalaxyTRACKHostServiceCallback In _callbacks
                     Try
-                        ' Remove drops one occurrence per call, so a callback listed twice in
-                        ' either list is removed at most as many times as it failed.
-                        Dim success = _callbacks.Remove([sub])
-                    Catch ex As Exception
+                        Select Case component
+                            Case 0
+                                [call].StationAdded(station)
+                                Exit Select
+                            Case 1
+                                [call].StationConnected(station)
+                                Exit Select
+                            Case 2
+                                [call].StationDisconnected(station)
+                                Exit Select
+                            Case 3
+                                [call].StationStatusChanged(station)
+                                Exit Select
+                            Case 4
+                                [call].StationConnectionStatusChanged(station)
+                                Exit Select
+                        End Select
+                    Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is ObjectDisposedException
+                        Logger.Log(CType(ResourceDataReader.ReadInt32(1120), Logger.LogLevel), StringResources.DecodeString(8876) & ex.Message & ex.StackTrace, New Object(ResourceDataReader.ReadInt32(1124) - 1) {})
+                        ' A failed subscriber is only recorded here, because removing it from
+                        ' _callbacks during the For Each would throw InvalidOperationException.
+                        _failedSubs.Add([call])
                     End Try
                 Next
 
-                _failedSubs.Clear()
-            End If
+                ' Dead subscribers are only dropped once failures pass this count. Until then they are
+                ' called and logged again on every event.
+                If _failedSubs.Count > ResourceDataReader.ReadInt32(1128) Then
+                    For Each [sub] As IGalaxyTRACKHostServiceCallback In _failedSubs
+                        Try
+                            ' Remove drops one occurrence per call, so a callback listed twice in
+                            ' either list is removed at most as many times as it failed.
+                            Dim success = _callbacks.Remove([sub])
+                        Catch ex As Exception
+                        End Try
+                    Next
+
+                    _failedSubs.Clear()
+                End If
+            End SyncLock
         End Sub
 
 		''' <summary>

@@ -40,6 +40,24 @@ Public Class HostServiceTests
     End Sub
 
     <Fact>
+    Public Sub AGoneClientDoesNotStopTheCallbacksToTheOthers()
+        Dim Gone = New CallbackCounter().Connect()
+        Gone.RegisterForStationStatus()
+        CType(Gone, ICommunicationObject).Abort()
+        Dim Counter As New CallbackCounter()
+        Dim Client = Counter.Connect()
+        Try
+            Client.RegisterForStationStatus()
+            For Each Action In {"StationLogOn", "StationLogOff", "StationLogOn"}
+                Soap(Action, "", HostStation)
+            Next
+            Assert.True(WaitFor(Function() Counter.Calls > 0), "no callback after a gone client's")
+        Finally
+            CType(Client, ICommunicationObject).Abort()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UpdateStationListReloadsAddedChangedAndRemovedStations()
         Dim Client = New CallbackCounter().Connect()
         Try
