@@ -131,14 +131,14 @@ Public Class DataSnapshotManager
 
     Public Function GetTableSnapshots() As Boolean
         mCopyingTables = True
+        Dim SrcSqlConn As SqlConnection = Nothing
+        Dim DstSqlConn As SqlConnection = Nothing
         Try
             Dim CopyFailures As Integer = 0
-            Dim SrcSqlConn As SqlConnection
 
             ' The lock is held for the whole copy, so calls that change the connection strings or
             ' table list wait until it finishes and never alter the list mid-loop.
             SyncLock mLockObject
-                Dim DstSqlConn As SqlConnection
                 SrcSqlConn = New SqlConnection(mSrcSqlConnStr)
                 Try
                     SrcSqlConn.Open()
@@ -170,8 +170,11 @@ Public Class DataSnapshotManager
             LogException(LogLevel.Exception, ex, "Exception while updating host tables")
             Return False
         Finally
-            ' This runs on every early Return too, so the flag never stays set.
+            ' This runs on every early Return too, so the flag never stays set and both
+            ' connections go back to the pool.
             mCopyingTables = False
+            If SrcSqlConn IsNot Nothing Then SrcSqlConn.Dispose()
+            If DstSqlConn IsNot Nothing Then DstSqlConn.Dispose()
         End Try
     End Function
 

@@ -81,6 +81,13 @@ Public Class DataSnapshotTests
     End Sub
 
     <Fact>
+    Public Sub EachSnapshotGivesBothConnectionsBack()
+        Dim Manager As New DataSnapshotManager(MasterDb & ";Max Pool Size=1", LocalDb & ";Max Pool Size=1", Tables)
+        Assert.True(Manager.GetTableSnapshots())
+        Assert.True(Manager.GetTableSnapshots())
+    End Sub
+
+    <Fact>
     Public Sub MissingTableOrUnreachableSourceCountsAsFailure()
         Sql(MasterDb, "DELETE FROM Colors")
         Sql(MasterDb, "INSERT INTO Colors VALUES (701, 'After the missing table', 'AM')")
