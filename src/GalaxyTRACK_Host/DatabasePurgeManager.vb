@@ -88,6 +88,7 @@ Namespace GalaxyTRACK_Host
 			Logger.Log(LogLevel.Information, My.Resources.DBPurgeManagerThreadShuttingDown)
 
 			_watchdogEvt.WaitOne()
+			_purgeTimer.Dispose()
 		End Sub
 
 		Private Sub ValidateConfig()
@@ -187,10 +188,14 @@ Namespace GalaxyTRACK_Host
 					cmd.Transaction = trn
 
 					' A full batch means more rows may match, so it deletes again; a shorter batch
-					' ends the loop. All batches share one transaction, committed once.
+					' ends the loop. Each batch is committed on its own, so the table is locked for
+					' one batch at a time.
 					Do While BatchCount = lastval
 						cmd.ExecuteNonQuery()
 						lastval = Convert.ToInt32(CStr(CType(cmd.Parameters("@rowCnt"), IDbDataParameter).Value), 10)
+						trn.Commit()
+						trn = Source.BeginTransaction
+						cmd.Transaction = trn
 					Loop
 
 					trn.Commit()
@@ -198,8 +203,8 @@ Namespace GalaxyTRACK_Host
 
 				Catch ex As Exception
 
-					' Rollback undoes every batch already deleted from this table, and the
-					' function returns False.
+					' Rollback undoes only the failed batch; the batches already committed stay
+					' deleted, and the function returns False.
 					Logger.Log(LogLevel.Error, My.Resources.DatabasePurgeError, ex)
 					Try
 						trn.Rollback()
