@@ -23,6 +23,11 @@ Namespace RenleTro.GalaxyTRACK.AIM
         <DataMember()> Public Property ChkSum As Boolean
         <DataMember()> Public Property ErrorCode As Integer
         <DataMember()> Public Property Code1 As String
+
+        ''' <summary>The reading's own fields, for DBManager's debug file.</summary>
+        Public Overrides Function ToString() As String
+            Return String.Join(",", Timestamp, RdgId, StationName, ReaderId, Antenna, ChkSum, ErrorCode, Code1)
+        End Function
     End Class
 
     <DataContract()>

@@ -78,13 +78,13 @@ Public Class DBManager
 
 
     ''' <summary>
-    ''' Matches on Name and rewrites only Description and Alias, so a station cannot be renamed
+    ''' Matches on Name and rewrites Description, Constants and Alias, so a station cannot be renamed
     ''' here. The result is False when no row matched, when more than one matched, or on any error.
     ''' </summary>
     Public Function UpdateStation(ByVal StnInfo As GalaxyTRACKHostLibrary.StationConfig) As Boolean
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
-                Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("UPDATE StationConfig SET [Description]=@Description,[Alias]=@Alias WHERE Name=@Name", DbConn)
+                Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("UPDATE StationConfig SET [Description]=@Description,[Constants]=@Constants,[Alias]=@Alias WHERE Name=@Name", DbConn)
                 Dim prmDesc As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
                 Dim prmConstants As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))
                 Dim prmAlias As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Alias", StnInfo.StationAlias, 10, False))
@@ -191,7 +191,7 @@ Public Class DBManager
         ' threw or affected a row count other than 1.
         If Not FuncResult Then
             ' log the failed tag observation before it is passed on
-            If MyErrMsg Is Nothing Then MyErrMsg = "SP Error: [" & TagObs.ToString() & "]"
+            MyErrMsg = "SP Error: [" & TagObs.ToString() & "]"
             LogInsertSPError(MyErrMsg)
         End If
 
@@ -334,7 +334,7 @@ Public Class DBManager
     Private Function InsertStation(ByVal StnInfo As GalaxyTRACKHostLibrary.StationConfig) As Boolean
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
-                Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("INSERT INTO StationConfig (Name,[Description],[Alias]) VALUES (@Name,@Description,@Alias)", DbConn)
+                Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("INSERT INTO StationConfig (Name,[Description],[Constants],[Alias]) VALUES (@Name,@Description,@Constants,@Alias)", DbConn)
                 Dim prmName As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", StnInfo.Name, 50, False))
                 Dim prmDescr As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
                 Dim prmStationConstants As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))

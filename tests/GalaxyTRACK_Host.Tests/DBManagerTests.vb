@@ -13,10 +13,12 @@ Public Class DBManagerTests
     Public Sub StationRecordsAreAddedUpdatedListedAndDeleted()
         Dim Db As New DBManager()
         Db.DeleteStation("J11")
-        Dim Stn As New StationConfig With {.Name = "J11", .Description = "Oven", .StationAlias = "OV"}
+        Dim Stn As New StationConfig With {.Name = "J11", .Description = "Oven", .StationAlias = "OV", .Constants = "K1"}
         Assert.True(Db.AddStation(Stn, 1))
+        Assert.Equal("K1", Sql(LocalDb, "SELECT Constants FROM StationConfig WHERE Name = 'J11'").ToString())
         Assert.False(Db.AddStation(Stn, 2))
         Stn.Description = "Oven 2"
+        Stn.Constants = "K2"
         Assert.True(Db.UpdateStation(Stn))
         Assert.False(Db.UpdateStation(New StationConfig With {.Name = "NoSuchStation"}))
         Sql(LocalDb, "UPDATE StationConfig SET StationIP = '10.1.2.3' WHERE Name = 'J11'")
@@ -24,6 +26,7 @@ Public Class DBManagerTests
         Dim Listed = Db.GetStationList().Single(Function(s) s.Name = "J11")
         Assert.Equal("Oven 2", Listed.Description)
         Assert.Equal("OV", Listed.StationAlias)
+        Assert.Equal("K2", Listed.Constants)
         Assert.Equal("10.1.2.3", Listed.ReaderIPAdrs)
 
         Assert.True(Db.DeleteStation("J11"))
