@@ -34,7 +34,9 @@ Public Class StationManager
 
     Public Function GetStationList() As List(Of StationInfo)
         GetStationList = New List(Of StationInfo)
-        GetStationList.AddRange(mStnInfoList)
+        SyncLock mStnInfoList
+            GetStationList.AddRange(mStnInfoList)
+        End SyncLock
     End Function
 
     Public Sub UpdateStationList()
@@ -207,9 +209,10 @@ Public Class StationManager
                                     cStnInfo.StnCtrl.UpdateStationConfig(cStnInfo.StnConfig)
                                 End If
                                 RaiseEvent StationModified(cStnInfo)
+                            Else
+                                'Send the Station Info for each matched station to be refreshed in the host's station tab
+                                RaiseEvent StationModified(cStnInfo)
                             End If
-                            'Send the Station Info for each matched station to be refreshed in the host's station tab
-                            RaiseEvent StationModified(cStnInfo)
 
                             matchFound = 1 = 1
                             Exit For
@@ -486,8 +489,14 @@ Public Class StationManager
                 StnStatus = New StationStatus(CurrentTime, IsRunning, IsEnabled, IsOnline)
                 Dim success As Boolean = StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
             Else
-                StnInfo.StnCtrl = New StationController(StnInfo.StnConfig, mDataQueue)
-                Call StnInfo.StnCtrl.Start()
+                ' Under the list's lock, so a racing event or a reload cannot leave a second
+                ' controller, or one for a station already removed.
+                SyncLock mStnInfoList
+                    If StnInfo.StnCtrl Is Nothing AndAlso mStnInfoList.Contains(StnInfo) Then
+                        StnInfo.StnCtrl = New StationController(StnInfo.StnConfig, mDataQueue)
+                        Call StnInfo.StnCtrl.Start()
+                    End If
+                End SyncLock
             End If
 
 
@@ -542,10 +551,12 @@ Public Class StationManager
                 StnStatus.IsOnLine = IsOnline
                 Dim success As Boolean = StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
             Else
-                If IsOnline Then
-                    StnInfo.StnCtrl = New StationController(StnInfo.StnConfig, mDataQueue)
-                    Call StnInfo.StnCtrl.Start()
-                End If
+                SyncLock mStnInfoList
+                    If IsOnline AndAlso StnInfo.StnCtrl Is Nothing AndAlso mStnInfoList.Contains(StnInfo) Then
+                        StnInfo.StnCtrl = New StationController(StnInfo.StnConfig, mDataQueue)
+                        Call StnInfo.StnCtrl.Start()
+                    End If
+                End SyncLock
             End If
 
 
