@@ -175,9 +175,6 @@ Public Class DBManager
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("ErrCode", TagObs.ErrorCode))
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code1", TagObs.Code1, 10, False))
 
-                MyErrMsg = DbRecs.CommandText
-                MyErrMsg = DbRecs.ToString()
-
                 DbConn.Open()
                 ' ExecuteNonQuery returns -1 when the procedure suppresses row counts, and that
                 ' counts as a failure here.
