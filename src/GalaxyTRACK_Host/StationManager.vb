@@ -57,8 +57,8 @@ Public Class StationManager
     ''' during init, the main loop is skipped but ShutdownManager still runs.
     ''' </summary>
     Protected Overrides Sub ThreadMain()
-        Dim Shutdown As Boolean = 1 = 0
-        Dim InitAttempted As Boolean = 1 = 0
+        Dim Shutdown As Boolean = False
+        Dim InitAttempted As Boolean = False
         Dim WaitHandles(2) As WaitHandle
 
         Do While Not InitAttempted And Not Shutdown
@@ -67,7 +67,7 @@ Public Class StationManager
             If Not InitAttempted Then
                 ' Waits at most 5000 ms and returns True early when exit is signaled.
                 If ThreadMain_Exit.WaitOne(5000, False) Then
-                    Shutdown = 1 = 1
+                    Shutdown = True
                 End If
             End If
         Loop
@@ -87,7 +87,7 @@ Public Class StationManager
                 Dim blnUpdated As Boolean = mUpdateStationList.Reset
                 ResetAllStations()
             ElseIf ThreadMain_Exit.WaitOne(0, False) Then
-                Shutdown = 1 = 1
+                Shutdown = True
             Else
                 WaitHandle.WaitAny(WaitHandles)
             End If
@@ -103,7 +103,7 @@ Public Class StationManager
     ''' is forwarded before the station list exists.
     ''' </summary>
     Protected Function InitManager() As Boolean
-        Dim InitSuccess As Boolean = 1 = 0
+        Dim InitSuccess As Boolean = False
 
         mDBMgr = New DBManager()
         LogMessage(LogLevel.Message, StringResources.DecodeString(8976))
@@ -113,13 +113,13 @@ Public Class StationManager
         If Not (InitializeAllStations()) Then
             mDBMgr = Nothing
             mDataQueue = Nothing
-            InitSuccess = 1 = 0
+            InitSuccess = False
         Else
             AddHandler GalaxyTRACKData.ClientStatusUpdate, AddressOf SendStationStatusUpdate_Handler
             AddHandler GalaxyTRACKData.ClientTagObsReceived, AddressOf SendTagObservation_Handler
             AddHandler GalaxyTRACKData.ClientHookObsReceived, AddressOf SendHookObservation_Handler
             AddHandler GalaxyTRACKData.ClientConnectionChanged, AddressOf SendStationConnectionChange_Handler
-            InitSuccess = 1 = 1
+            InitSuccess = True
         End If
 
         InitManager = InitSuccess
@@ -128,7 +128,7 @@ Public Class StationManager
     Protected Sub ShutdownManager()
         ' Handlers are removed before controllers are closed, so no new observations are routed to
         ' closing controllers.
-        mShutdownInProgress = 1 = 1
+        mShutdownInProgress = True
         RemoveHandler GalaxyTRACKData.ClientStatusUpdate, AddressOf SendStationStatusUpdate_Handler
         RemoveHandler GalaxyTRACKData.ClientTagObsReceived, AddressOf SendTagObservation_Handler
         RemoveHandler GalaxyTRACKData.ClientHookObsReceived, AddressOf SendHookObservation_Handler
@@ -149,7 +149,7 @@ Public Class StationManager
     ''' raised for each loaded station.
     ''' </summary>
     Protected Function InitializeAllStations() As Boolean
-        Dim InitSuccess As Boolean = 1 = 0
+        Dim InitSuccess As Boolean = False
         Try
             Dim StnCfgList As List(Of StationConfig)
 
@@ -164,14 +164,14 @@ Public Class StationManager
                     RaiseEvent StationAdded(StnInfo)
                 Next
 
-                InitSuccess = 1 = 1
+                InitSuccess = True
             Else
-                InitSuccess = 1 = 0
+                InitSuccess = False
             End If
         Catch ex As Exception
 
             LogMessage(Logger.LogLevel.Error, StringResources.DecodeString(9084), ex)
-            InitSuccess = 1 = 0
+            InitSuccess = False
 
         End Try
 
@@ -194,7 +194,7 @@ Public Class StationManager
                 StnCfgList = mDBMgr.GetStationList
 
                 For Each cStnInfo As StationInfo In mStnInfoList
-                    Dim matchFound As Boolean = 1 = 0
+                    Dim matchFound As Boolean = False
 
                     For Each StnCfg As StationConfig In StnCfgList
 
@@ -214,7 +214,7 @@ Public Class StationManager
                                 RaiseEvent StationModified(cStnInfo)
                             End If
 
-                            matchFound = 1 = 1
+                            matchFound = True
                             Exit For
                         End If
 
@@ -240,13 +240,13 @@ Public Class StationManager
                 Next
                 'Add any new stations to the list
                 For Each StnCfg As StationConfig In StnCfgList
-                    Dim matchFound As Boolean = 1 = 0
+                    Dim matchFound As Boolean = False
 
                     For Each cStnInfo As StationInfo In mStnInfoList
 
                         If StnCfg.ReaderIPAdrs = cStnInfo.StnConfig.ReaderIPAdrs Then
                             'A matching StationInfo already exists. Just exit.
-                            matchFound = 1 = 1
+                            matchFound = True
                             Exit For
                         End If
 
