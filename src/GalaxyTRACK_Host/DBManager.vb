@@ -62,9 +62,9 @@ Public Class DBManager
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("INSERT INTO Galaxy_TRACK_Event_Log (Timestamp,Level,Message) VALUES (@Timestamp,@Level,@Message)", DbConn)
-                Dim prmTimestamp As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Timestamp", Timestamp, False))
-                Dim prmLevel As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Level", Level, 10, False))
-                Dim prmMessage As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Message", Message, 128, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Timestamp", Timestamp, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Level", Level, 10, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Message", Message, 128, False))
 
                 DbConn.Open()
                 Return DbRecs.ExecuteNonQuery() = 1
@@ -85,10 +85,10 @@ Public Class DBManager
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("UPDATE StationConfig SET [Description]=@Description,[Constants]=@Constants,[Alias]=@Alias WHERE Name=@Name", DbConn)
-                Dim prmDesc As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
-                Dim prmConstants As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))
-                Dim prmAlias As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Alias", StnInfo.StationAlias, 10, False))
-                Dim prmRdrName As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", StnInfo.Name, 50, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Alias", StnInfo.StationAlias, 10, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", StnInfo.Name, 50, False))
 
                 DbConn.Open()
                 Return DbRecs.ExecuteNonQuery() = 1
@@ -115,7 +115,7 @@ Public Class DBManager
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("DELETE FROM StationConfig Where Name=@Name", DbConn)
-                Dim prm As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", Name, 50, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", Name, 50, False))
 
                 DbConn.Open()
                 Return DbRecs.ExecuteNonQuery() = 1
@@ -141,36 +141,36 @@ Public Class DBManager
             Using DbConn As New SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("spiCapturedTagObservations", DbConn)
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Timestamp", TagObs.Timestamp, False))
-                Dim prmRdgId As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgId", TagObs.RdgId, 3, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgId", TagObs.RdgId, 3, False))
 
                 ' With no TagData, the same nine parameters are still sent as DBNull. The
                 ' procedure gets the same parameter set either way, so names added in one branch
                 ' must also appear in the other.
                 If Not TagObs.TagData Is Nothing Then
-                    Dim prmRdgSubType As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgSubType", TagObs.TagData.RdgSubType))
-                    Dim prmRdgStatus As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgStatus", TagObs.TagData.RdgStatus))
-                    Dim prmIndex As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Index", TagObs.TagData.Index))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgSubType", TagObs.TagData.RdgSubType))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdgStatus", TagObs.TagData.RdgStatus))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Index", TagObs.TagData.Index))
                     DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RouteId", TagObs.TagData.RouteId, 12, False))
-                    Dim prmTranType As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("TranType", TagObs.TagData.TranType))
-                    Dim prmCode2 As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code2", TagObs.TagData.Code2))
-                    Dim prmEventTime As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("EventTime", TagObs.TagData.EventTime, False))
-                    Dim prmCode3 As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code3", TagObs.TagData.Code3))
-                    Dim prmTranCode As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("TranCode", TagObs.TagData.TranCode))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("TranType", TagObs.TagData.TranType))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code2", TagObs.TagData.Code2))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("EventTime", TagObs.TagData.EventTime, False))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code3", TagObs.TagData.Code3))
+                    DbRecs.Parameters.Add(RenleTro.Data.GetParameter("TranCode", TagObs.TagData.TranCode))
                 Else
-                    Dim prmRdgSubType As SqlParameter = DbRecs.Parameters.AddWithValue("RdgSubType", DBNull.Value)
-                    Dim prmRdgStatus As SqlParameter = DbRecs.Parameters.AddWithValue("RdgStatus", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("RdgSubType", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("RdgStatus", DBNull.Value)
                     DbRecs.Parameters.AddWithValue("Index", DBNull.Value)
-                    Dim prmRouteId As SqlParameter = DbRecs.Parameters.AddWithValue("RouteId", DBNull.Value)
-                    Dim prmTranType As SqlParameter = DbRecs.Parameters.AddWithValue("TranType", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("RouteId", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("TranType", DBNull.Value)
                     DbRecs.Parameters.AddWithValue("Code2", DBNull.Value)
-                    Dim prmEventTime As SqlParameter = DbRecs.Parameters.AddWithValue("EventTime", DBNull.Value)
-                    Dim prmCode3 As SqlParameter = DbRecs.Parameters.AddWithValue("Code3", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("EventTime", DBNull.Value)
+                    DbRecs.Parameters.AddWithValue("Code3", DBNull.Value)
                     DbRecs.Parameters.AddWithValue("TranCode", DBNull.Value)
                 End If
 
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdrName", TagObs.StationName, 50, False))
-                Dim prmStationAlias As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdrAlias", TagObs.ReaderId))
-                Dim prmAntennaAlias As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("AntAlias", TagObs.Antenna))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RdrAlias", TagObs.ReaderId))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("AntAlias", TagObs.Antenna))
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("ChkSum", TagObs.ChkSum, False))
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("ErrCode", TagObs.ErrorCode))
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Code1", TagObs.Code1, 10, False))
@@ -224,7 +224,7 @@ Public Class DBManager
             UnpostedList = New Collections.Generic.List(Of RenleTro.GalaxyTRACK.AIM.TagObservation)
             Using DbConn As New SqlClient.SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlClient.SqlCommand = RenleTro.Data.GetCommand("SELECT TOP (@RecCount) * FROM Galaxy_TRACK_Event_Log WHERE DateTimeSent IS NULL", DbConn)
-                Dim prmRecCount As SqlClient.SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RecCount", NumTransactions))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RecCount", NumTransactions))
                 DbConn.Open()
 
                 Using SqlRdr As SqlClient.SqlDataReader = DbRecs.ExecuteReader
@@ -311,7 +311,7 @@ Public Class DBManager
             Using DbConn As New SqlClient.SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlClient.SqlCommand = RenleTro.Data.GetCommand("UPDATE Galaxy_TRACK_Event_Log Set DateTimeSent=@DateTimeSent WHERE RecordId=@RecordId", DbConn)
                 DbRecs.Parameters.Add(RenleTro.Data.GetParameter("DateTimeSent", RenleTro.GetLocalCurrentDateTime, False))
-                Dim prmRecordId As SqlClient.SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RecordId", RecordId))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("RecordId", RecordId))
 
                 DbConn.Open()
                 Return DbRecs.ExecuteNonQuery = 1
@@ -332,10 +332,10 @@ Public Class DBManager
         Try
             Using DbConn As New SqlConnection(Me.ConnectionString())
                 Dim DbRecs As SqlCommand = RenleTro.Data.GetCommand("INSERT INTO StationConfig (Name,[Description],[Constants],[Alias]) VALUES (@Name,@Description,@Constants,@Alias)", DbConn)
-                Dim prmName As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", StnInfo.Name, 50, False))
-                Dim prmDescr As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
-                Dim prmStationConstants As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))
-                Dim prmStationAlias As SqlParameter = DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Alias", StnInfo.StationAlias, 10, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Name", StnInfo.Name, 50, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Description", StnInfo.Description, 50, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Constants", StnInfo.Constants, 75, False))
+                DbRecs.Parameters.Add(RenleTro.Data.GetParameter("Alias", StnInfo.StationAlias, 10, False))
 
                 DbConn.Open()
                 Return DbRecs.ExecuteNonQuery() = 1

@@ -106,7 +106,7 @@ Public Class DataSnapshotManager
                 ElseIf mForceSnapshotEvent.WaitOne(0) OrElse DateTime.Now >= mNextCopyHostTableTime Then
                     ' Reset happens before the copy, so a request made while tables are being
                     ' copied stays set and causes another run straight after.
-                    Dim ForceSnapshotWasTriggered = mForceSnapshotEvent.Reset()
+                    mForceSnapshotEvent.Reset()
                     ' Any table that fails counts as failure, and the shorter retry interval
                     ' applies.
                     If GetTableSnapshots() Then

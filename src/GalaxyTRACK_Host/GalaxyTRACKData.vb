@@ -355,7 +355,6 @@ Public Class GalaxyTRACKData
                 cmd.Parameters.Add(NewLogicalParam("@Exiting", TagObservationToCreate.Exiting, True))
                 cmd.Parameters.Add(NewVarcharParam("@ErrorCode", TagObservationToCreate.ErrorCode))
                 cmd.Parameters.Add(NewNVarcharParam("@Code1", TagObservationToCreate.Code1, Code1_LENGTH, True))
-                ObservationID = cmd.CommandText
                 ObservationID = cmd.ToString()
                 GalaxyTRACKConnection.Open()
                 ReturnValue = (cmd.ExecuteNonQuery() = 1)
@@ -432,7 +431,6 @@ Public Class GalaxyTRACKData
                 cmd.Parameters.Add(NewVarcharParam("@ErrorCode", HookObservationToCreate.ErrorCode))
                 cmd.Parameters.Add(NewNVarcharParam("@Code1", HookObservationToCreate.Code1, Code1_LENGTH, True))
 
-                ObservationID = cmd.CommandText
                 ObservationID = cmd.ToString()
                 GalaxyTRACKConnection.Open()
                 ReturnValue = (cmd.ExecuteNonQuery() = 1)

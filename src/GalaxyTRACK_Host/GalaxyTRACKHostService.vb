@@ -126,7 +126,7 @@ Namespace GalaxyTRACK_Host
                         Try
                             ' Remove drops one occurrence per call, so a callback listed twice in
                             ' either list is removed at most as many times as it failed.
-                            Dim success = _callbacks.Remove([sub])
+                            _callbacks.Remove([sub])
                         Catch ex As Exception
                         End Try
                     Next

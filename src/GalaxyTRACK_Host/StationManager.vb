@@ -84,7 +84,7 @@ Public Class StationManager
             ElseIf mUpdateStationList.WaitOne(0, False) Then
                 ' Reset happens before the reload, so a request that arrives during
                 ' ResetAllStations signals again and causes another pass.
-                Dim blnUpdated As Boolean = mUpdateStationList.Reset
+                mUpdateStationList.Reset()
                 ResetAllStations()
             ElseIf ThreadMain_Exit.WaitOne(0, False) Then
                 Shutdown = True
@@ -234,7 +234,7 @@ Public Class StationManager
                         cStnInfo.StnCtrl = Nothing
                     End If
                     'Remove the StationInfo from the list
-                    Dim success As Boolean = mStnInfoList.Remove(cStnInfo)
+                    mStnInfoList.Remove(cStnInfo)
 
                     RaiseEvent StationRemoved(cStnInfo)
                 Next
@@ -278,7 +278,7 @@ Public Class StationManager
                 For Each StnInfo As StationInfo In mStnInfoList
                     If StnInfo.StnCtrl IsNot Nothing Then
                         LogMessage(LogLevel.Message, StringResources.DecodeString(9296), StnInfo.StnCtrl.ToString())
-                        Dim success As Boolean = StnInfo.StnCtrl.Close(20000)
+                        StnInfo.StnCtrl.Close(20000)
                     End If
                 Next
             End SyncLock
@@ -487,7 +487,7 @@ Public Class StationManager
             If Not (StnInfo.StnCtrl Is Nothing) Then
                 Dim StnStatus As StationStatus
                 StnStatus = New StationStatus(CurrentTime, IsRunning, IsEnabled, IsOnline)
-                Dim success As Boolean = StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
+                StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
             Else
                 ' Under the list's lock, so a racing event or a reload cannot leave a second
                 ' controller, or one for a station already removed.
@@ -517,7 +517,7 @@ Public Class StationManager
                 TagObs.StationName = StnInfo.StnConfig.Name
             End If
             If StnInfo.StnCtrl IsNot Nothing Then
-                Dim success As Boolean = StnInfo.StnCtrl.SendTagObservation(TagObs)
+                StnInfo.StnCtrl.SendTagObservation(TagObs)
             End If
         End If
     End Sub
@@ -532,7 +532,7 @@ Public Class StationManager
                 HkObs.StationName = StnInfo.StnConfig.Name
             End If
             If StnInfo.StnCtrl IsNot Nothing Then
-                Dim success As Boolean = StnInfo.StnCtrl.SendHookObservaton(HkObs)
+                StnInfo.StnCtrl.SendHookObservaton(HkObs)
             End If
         End If
     End Sub
@@ -549,7 +549,7 @@ Public Class StationManager
             If StnInfo.StnCtrl IsNot Nothing Then
                 Dim StnStatus As StationStatus = New StationStatus()
                 StnStatus.IsOnLine = IsOnline
-                Dim success As Boolean = StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
+                StnInfo.StnCtrl.SendStatusChangedUpdate(StnStatus)
             Else
                 SyncLock mStnInfoList
                     If IsOnline AndAlso StnInfo.StnCtrl Is Nothing AndAlso mStnInfoList.Contains(StnInfo) Then
