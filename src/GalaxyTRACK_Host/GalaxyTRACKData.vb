@@ -45,7 +45,7 @@ Public Class GalaxyTRACKData
         Dim record As New PartDetailRecord
         Using GalaxyTRACKConnection As New SqlConnection(My.Settings.GalaxyTrackConnectionString)
             Dim cmd As SqlCommand
-            cmd = New SqlCommand(My.Resources.strpaintselectbyfrompartcolorcode, GalaxyTRACKConnection)
+            cmd = New SqlCommand(My.Resources.strPaintSelectByFromPartColorCode, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@FromPart", FromPart)
             cmd.Parameters.AddWithValue("@ColorCode", ColorCode)
             GalaxyTRACKConnection.Open()
@@ -56,12 +56,12 @@ Public Class GalaxyTRACKData
                         ' A NULL timestamp becomes DateTime.MinValue, which callers can use as the
                         ' "no date" marker.
                         .Timestamp = CDbToDate(sdrIndex(My.Resources.ColumnTimestamp), DateTime.MinValue)
-                        .FromPart = cdbtostr(sdrIndex(My.Resources.ColumnFromPart))
-                        .ToPart = cdbtostr(sdrIndex(My.Resources.ColumnToPart))
-                        .Description = cdbtostr(sdrIndex(My.Resources.ColumnDescription))
-                        .ColorCode = cdbtoint32(sdrIndex(My.Resources.ColumnColorCode))
-                        .Status = cdbtoint32(sdrIndex(My.Resources.ColumnStatus))
-                        .ProcessCode = cdbtoint32(sdrIndex(My.Resources.ColumnProcessCode))
+                        .FromPart = CDbToStr(sdrIndex(My.Resources.ColumnFromPart))
+                        .ToPart = CDbToStr(sdrIndex(My.Resources.ColumnToPart))
+                        .Description = CDbToStr(sdrIndex(My.Resources.ColumnDescription))
+                        .ColorCode = CDbToInt32(sdrIndex(My.Resources.ColumnColorCode))
+                        .Status = CDbToInt32(sdrIndex(My.Resources.ColumnStatus))
+                        .ProcessCode = CDbToInt32(sdrIndex(My.Resources.ColumnProcessCode))
                     End With
                 End If
             End Using
@@ -84,12 +84,12 @@ Public Class GalaxyTRACKData
                     record = New PartDetailRecord
                     With record
                         .Timestamp = CDbToDate(sdrIndex(My.Resources.ColumnTimestamp), DateTime.MinValue)
-                        .FromPart = cdbtostr(sdrIndex(My.Resources.ColumnFromPart))
-                        .ToPart = cdbtostr(sdrIndex(My.Resources.ColumnToPart))
-                        .Description = cdbtostr(sdrIndex(My.Resources.ColumnDescription))
-                        .ColorCode = cdbtoint32(sdrIndex(My.Resources.ColumnColorCode))
-                        .Status = cdbtoint32(sdrIndex(My.Resources.ColumnStatus))
-                        .ProcessCode = cdbtoint32(sdrIndex(My.Resources.ColumnProcessCode))
+                        .FromPart = CDbToStr(sdrIndex(My.Resources.ColumnFromPart))
+                        .ToPart = CDbToStr(sdrIndex(My.Resources.ColumnToPart))
+                        .Description = CDbToStr(sdrIndex(My.Resources.ColumnDescription))
+                        .ColorCode = CDbToInt32(sdrIndex(My.Resources.ColumnColorCode))
+                        .Status = CDbToInt32(sdrIndex(My.Resources.ColumnStatus))
+                        .ProcessCode = CDbToInt32(sdrIndex(My.Resources.ColumnProcessCode))
                     End With
                 End If
             End Using
@@ -111,12 +111,12 @@ Public Class GalaxyTRACKData
                     record = New PartDetailRecord
                     With record
                         .Timestamp = CDbToDate(sdrIndex(My.Resources.ColumnTimestamp), DateTime.MinValue)
-                        .FromPart = cdbtostr(sdrIndex(My.Resources.ColumnFromPart))
-                        .ToPart = cdbtostr(sdrIndex(My.Resources.ColumnToPart))
-                        .Description = cdbtostr(sdrIndex(My.Resources.ColumnDescription))
-                        .ColorCode = cdbtoint32(sdrIndex(My.Resources.ColumnColorCode))
-                        .Status = cdbtoint32(sdrIndex(My.Resources.ColumnStatus))
-                        .ProcessCode = cdbtoint32(sdrIndex(My.Resources.ColumnProcessCode))
+                        .FromPart = CDbToStr(sdrIndex(My.Resources.ColumnFromPart))
+                        .ToPart = CDbToStr(sdrIndex(My.Resources.ColumnToPart))
+                        .Description = CDbToStr(sdrIndex(My.Resources.ColumnDescription))
+                        .ColorCode = CDbToInt32(sdrIndex(My.Resources.ColumnColorCode))
+                        .Status = CDbToInt32(sdrIndex(My.Resources.ColumnStatus))
+                        .ProcessCode = CDbToInt32(sdrIndex(My.Resources.ColumnProcessCode))
                     End With
                 End If
             End Using
@@ -140,12 +140,12 @@ Public Class GalaxyTRACKData
                     Dim record As New PartDetailRecord
                     With record
                         .Timestamp = CDbToDate(sdr(My.Resources.ColumnTimestamp), DateTime.MinValue)
-                        .FromPart = cdbtostr(sdr(My.Resources.ColumnFromPart))
-                        .ToPart = cdbtostr(sdr(My.Resources.ColumnToPart))
-                        .Description = cdbtostr(sdr(My.Resources.ColumnDescription))
-                        .ColorCode = cdbtoint32(sdr(My.Resources.ColumnColorCode))
-                        .Status = cdbtoint32(sdr(My.Resources.ColumnStatus))
-                        .ProcessCode = cdbtoint32(sdr(My.Resources.ColumnProcessCode))
+                        .FromPart = CDbToStr(sdr(My.Resources.ColumnFromPart))
+                        .ToPart = CDbToStr(sdr(My.Resources.ColumnToPart))
+                        .Description = CDbToStr(sdr(My.Resources.ColumnDescription))
+                        .ColorCode = CDbToInt32(sdr(My.Resources.ColumnColorCode))
+                        .Status = CDbToInt32(sdr(My.Resources.ColumnStatus))
+                        .ProcessCode = CDbToInt32(sdr(My.Resources.ColumnProcessCode))
                     End With
                     lstRecord.Add(record)
                 End While
@@ -174,9 +174,9 @@ Public Class GalaxyTRACKData
                 If (sdrIndex.Read()) Then
                     record = New ColorsRecord
                     With record
-                        .ColorCode = cdbtoint32(sdrIndex(My.Resources.ColumnColorCode))
-                        .ColorDesc = cdbtostr(sdrIndex(My.Resources.ColumnColorDesc))
-                        .ColorShortDesc = cdbtostr(sdrIndex(My.Resources.ColumnColorShortDesc))
+                        .ColorCode = CDbToInt32(sdrIndex(My.Resources.ColumnColorCode))
+                        .ColorDesc = CDbToStr(sdrIndex(My.Resources.ColumnColorDesc))
+                        .ColorShortDesc = CDbToStr(sdrIndex(My.Resources.ColumnColorShortDesc))
                     End With
 
                 End If
@@ -197,9 +197,9 @@ Public Class GalaxyTRACKData
                 While ((sdr.Read()))
                     Dim record As New ColorsRecord
                     With record
-                        .ColorCode = cdbtoint32(sdr(My.Resources.ColumnColorCode))
-                        .ColorDesc = cdbtostr(sdr(My.Resources.ColumnColorDesc))
-                        .ColorShortDesc = cdbtostr(sdr(My.Resources.ColumnColorShortDesc))
+                        .ColorCode = CDbToInt32(sdr(My.Resources.ColumnColorCode))
+                        .ColorDesc = CDbToStr(sdr(My.Resources.ColumnColorDesc))
+                        .ColorShortDesc = CDbToStr(sdr(My.Resources.ColumnColorShortDesc))
                     End With
                     lstRecord.Add(record)
                 End While
@@ -220,9 +220,9 @@ Public Class GalaxyTRACKData
                 While ((sdr.Read()))
                     Dim record As New ProcessCodesRecord
                     With record
-                        .ProcessCode = cdbtoint32(sdr(My.Resources.ColumnProcessCode))
-                        .ProcessDesc = cdbtostr(sdr(My.Resources.ColumnProcessDesc))
-                        .ProcessShortDesc = cdbtostr(sdr(My.Resources.ColumnProcessShortDesc))
+                        .ProcessCode = CDbToInt32(sdr(My.Resources.ColumnProcessCode))
+                        .ProcessDesc = CDbToStr(sdr(My.Resources.ColumnProcessDesc))
+                        .ProcessShortDesc = CDbToStr(sdr(My.Resources.ColumnProcessShortDesc))
                     End With
                     lstRecord.Add(record)
                 End While
@@ -360,7 +360,7 @@ Public Class GalaxyTRACKData
                 ReturnValue = (cmd.ExecuteNonQuery() = 1)
             End Using
         Catch ex As Exception
-            logger.Log(LogLevel.Exception, My.Resources.ChannelError, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.ChannelError, ex)
         End Try
         If ReturnValue = False AndAlso ObservationID Is Nothing Then
             ObservationID = "Observation not saved, ID:  " & TagObservationToCreate.TagID & " Check Application Log by Service ID"
@@ -377,7 +377,7 @@ Public Class GalaxyTRACKData
         t1 = Stopwatch.StartNew()
         Dim StationIP As String = GetClientIP()
         Dim reply As StationReply = GetStationRecord(StationIP)
-        logger.Log(LogLevel.Info, My.Resources.ChannelReceivedCode, HookObsv.HookData.HookCode.ToString())
+        Logger.Log(LogLevel.Info, My.Resources.ChannelReceivedCode, HookObsv.HookData.HookCode.ToString())
         If (reply Is Nothing) Then
             reply = New StationReply(ErrorCodes.NO_CONNECTION)
         Else
@@ -437,7 +437,7 @@ Public Class GalaxyTRACKData
 
             End Using
         Catch ex As Exception
-            logger.Log(LogLevel.Exception, My.Resources.ChannelHookError, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.ChannelHookError, ex)
         End Try
         If ReturnValue = False AndAlso ObservationID Is Nothing Then
             ObservationID = "Observation not saved, ID:  " & HookObservationToCreate.PartID & " Check Application Log by Service ID"
