@@ -56,7 +56,7 @@ Namespace GalaxyTRACKHostLibrary
             Return Post(TagObs)
         End Function
 
-        Public Function SendHookObservaton(ByVal HkObs As HookObservation) As Boolean
+        Public Function SendHookObservation(ByVal HkObs As HookObservation) As Boolean
             Return Post(HkObs)
         End Function
 

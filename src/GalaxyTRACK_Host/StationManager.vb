@@ -532,7 +532,7 @@ Public Class StationManager
                 HkObs.StationName = StnInfo.StnConfig.Name
             End If
             If StnInfo.StnCtrl IsNot Nothing Then
-                StnInfo.StnCtrl.SendHookObservaton(HkObs)
+                StnInfo.StnCtrl.SendHookObservation(HkObs)
             End If
         End If
     End Sub
