@@ -92,41 +92,36 @@ Namespace GalaxyTRACK_Host
         ''' </summary>
         Private Sub SubscriberIterator(ByVal component As Integer, ByVal station As StationInfo)
             SyncLock _callbacks
-                For Each [call] As IGalaxyTRACKHostServiceCallback In _callbacks
+                For Each callback As IGalaxyTRACKHostServiceCallback In _callbacks
                     Try
                         Select Case component
                             Case 0
-                                [call].StationAdded(station)
-                                Exit Select
+                                callback.StationAdded(station)
                             Case 1
-                                [call].StationConnected(station)
-                                Exit Select
+                                callback.StationConnected(station)
                             Case 2
-                                [call].StationDisconnected(station)
-                                Exit Select
+                                callback.StationDisconnected(station)
                             Case 3
-                                [call].StationStatusChanged(station)
-                                Exit Select
+                                callback.StationStatusChanged(station)
                             Case 4
-                                [call].StationConnectionStatusChanged(station)
-                                Exit Select
+                                callback.StationConnectionStatusChanged(station)
                         End Select
                     Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is ObjectDisposedException
                         Logger.Log(CType(ResourceDataReader.ReadInt32(1120), Logger.LogLevel), StringResources.DecodeString(8876) & ex.Message & ex.StackTrace, New Object(ResourceDataReader.ReadInt32(1124) - 1) {})
                         ' A failed subscriber is only recorded here, because removing it from
                         ' _callbacks during the For Each would throw InvalidOperationException.
-                        _failedSubs.Add([call])
+                        _failedSubs.Add(callback)
                     End Try
                 Next
 
                 ' Dead subscribers are only dropped once failures pass this count. Until then they are
                 ' called and logged again on every event.
                 If _failedSubs.Count > ResourceDataReader.ReadInt32(1128) Then
-                    For Each [sub] As IGalaxyTRACKHostServiceCallback In _failedSubs
+                    For Each failedSub As IGalaxyTRACKHostServiceCallback In _failedSubs
                         Try
                             ' Remove drops one occurrence per call, so a callback listed twice in
                             ' either list is removed at most as many times as it failed.
-                            _callbacks.Remove([sub])
+                            _callbacks.Remove(failedSub)
                         Catch ex As Exception
                         End Try
                     Next
