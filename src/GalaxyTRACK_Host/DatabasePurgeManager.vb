@@ -192,7 +192,7 @@ Namespace GalaxyTRACK_Host
 					' one batch at a time.
 					Do While BatchCount = lastval
 						cmd.ExecuteNonQuery()
-						lastval = Convert.ToInt32(CStr(CType(cmd.Parameters("@rowCnt"), IDbDataParameter).Value), 10)
+						lastval = Convert.ToInt32(rowCount.Value)
 						trn.Commit()
 						trn = Source.BeginTransaction
 						cmd.Transaction = trn
