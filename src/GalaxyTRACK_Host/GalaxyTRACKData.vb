@@ -136,7 +136,7 @@ Public Class GalaxyTRACKData
             cmd = New SqlCommand(My.Resources.str_Paint_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
             Using sdr As SqlDataReader = cmd.ExecuteReader()
-                While ((sdr.Read()))
+                While sdr.Read()
                     Dim record As New PartDetailRecord
                     With record
                         .Timestamp = CDbToDate(sdr(My.Resources.ColumnTimestamp), DateTime.MinValue)
@@ -194,7 +194,7 @@ Public Class GalaxyTRACKData
             cmd = New SqlCommand(My.Resources.str_Colors_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
             Using sdr As SqlDataReader = cmd.ExecuteReader()
-                While ((sdr.Read()))
+                While sdr.Read()
                     Dim record As New ColorsRecord
                     With record
                         .ColorCode = CDbToInt32(sdr(My.Resources.ColumnColorCode))
@@ -217,7 +217,7 @@ Public Class GalaxyTRACKData
             cmd = New SqlCommand(My.Resources.str_ProcessCodes_SELECT, GalaxyTRACKConnection)
             GalaxyTRACKConnection.Open()
             Using sdr As SqlDataReader = cmd.ExecuteReader()
-                While ((sdr.Read()))
+                While sdr.Read()
                     Dim record As New ProcessCodesRecord
                     With record
                         .ProcessCode = CDbToInt32(sdr(My.Resources.ColumnProcessCode))
@@ -487,7 +487,7 @@ Public Class GalaxyTRACKData
             Dim cmd = New SqlCommand(My.Resources.str_Station_LogOn, GalaxyTRACKConnection)
             cmd.Parameters.AddWithValue("@StationIP", StationIP)
             GalaxyTRACKConnection.Open()
-            Using sdr As SqlDataReader = (cmd.ExecuteReader())
+            Using sdr As SqlDataReader = cmd.ExecuteReader()
                 If sdr.Read Then
                     reply = New StationReply
                     ' NULL columns become empty strings so callers never receive Nothing in these
@@ -508,7 +508,7 @@ Public Class GalaxyTRACKData
     ''' there. The address is that of the immediate peer as seen by the transport.
     ''' </summary>
     Private Function GetClientIP() As String
-        Return (TryCast((OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name)), RemoteEndpointMessageProperty).Address)
+        Return TryCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty).Address
     End Function
 
 End Class
