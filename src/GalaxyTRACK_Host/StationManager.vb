@@ -208,11 +208,9 @@ Public Class StationManager
                                 If cStnInfo.StnCtrl IsNot Nothing Then
                                     cStnInfo.StnCtrl.UpdateStationConfig(cStnInfo.StnConfig)
                                 End If
-                                RaiseEvent StationModified(cStnInfo)
-                            Else
-                                'Send the Station Info for each matched station to be refreshed in the host's station tab
-                                RaiseEvent StationModified(cStnInfo)
                             End If
+                            'Send the Station Info for each matched station to be refreshed in the host's station tab
+                            RaiseEvent StationModified(cStnInfo)
 
                             matchFound = True
                             Exit For
