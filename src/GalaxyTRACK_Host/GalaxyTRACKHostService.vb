@@ -80,7 +80,7 @@ Namespace GalaxyTRACK_Host
 		Public Function UpdateStationList() As Boolean Implements IGalaxyTRACKHostService.UpdateStationList
 			If _scanMgr IsNot Nothing Then
                 _scanMgr.StationManager.UpdateStationList()
-                ' The result comes from resource data, not from the outcome of detection.
+                ' The result comes from resource data, not from the outcome of the reload.
                 Return ResourceDataReader.ReadInt32(1112) <> 0
 			Else
                 Return ResourceDataReader.ReadInt32(1116) <> 0
